@@ -21,11 +21,13 @@ Public Class Form1
         myWebRequest.Method = "SIZE"
         Try
             Dim myWebResponse As System.Net.FtpWebResponse = myWebRequest.GetResponse()
+            myWebResponse.Close()
         Catch myWebException As System.Net.WebException
             Dim FTPResponse As System.Net.FtpWebResponse = myWebException.Response()
-            If System.Net.FtpStatusCode.ActionNotTakenFileUnavailable = FTPResponse.StatusCode Then
+            If FTPResponse IsNot Nothing AndAlso System.Net.FtpStatusCode.ActionNotTakenFileUnavailable = FTPResponse.StatusCode Then
                 Return False
             End If
+            Throw
         End Try
         Return True
     End Function
@@ -52,7 +54,7 @@ Public Class Form1
         Commandpipeconnect()
     End Sub
     Private Sub SendPipe(ByVal text As String)
-        If ServerPipe.IsConnected Then
+        If ServerPipe IsNot Nothing AndAlso ServerPipe.IsConnected Then
             Dim buffer As Byte() = System.Text.Encoding.GetEncoding("windows-1256").GetBytes(text)
             ServerPipe.Write(buffer, 0, buffer.Length)
         End If
@@ -65,6 +67,7 @@ Public Class Form1
             Do
                 Dim readBuffer(1000) As Byte
                 Dim read = CommandPipe.Read(readBuffer, 0, readBuffer.Length)
+                If read = 0 Then Exit Do
                 ReDim Preserve readBuffer(read - 1)
                 If System.Text.Encoding.GetEncoding("windows-1256").GetString(readBuffer) = "0" Then
                     Application.Exit()
@@ -88,6 +91,7 @@ Public Class Form1
                     request2.Method = System.Net.WebRequestMethods.Ftp.DeleteFile
                     request2.Credentials = New System.Net.NetworkCredential(My.Settings.Benutzer, My.Settings.Passwort)
                     Dim response2 As System.Net.FtpWebResponse = request2.GetResponse()
+                    response2.Close()
                 End If
                 Exit For
             Catch ex As Exception
@@ -109,6 +113,7 @@ Public Class Form1
                     request2.Method = System.Net.WebRequestMethods.Ftp.DeleteFile
                     request2.Credentials = New System.Net.NetworkCredential(My.Settings.Benutzer, My.Settings.Passwort)
                     Dim response2 As System.Net.FtpWebResponse = request2.GetResponse()
+                    response2.Close()
                     SendPipe("Info: Lösche Datei: " & filename)
                 Else
                     Fehlversuche = 0

@@ -121,9 +121,12 @@ Public Class JobTests
 
     <Fact>
     Public Sub ZeroOnShutdownEndsTheProgram()
-        Using shutdown As New NamedPipeServerStream("Shutdown")
+        Using closedWithoutZero As New NamedPipeServerStream("Shutdown")
             StartSynced()
-            shutdown.WaitForConnection()
+            closedWithoutZero.WaitForConnection()
+        End Using
+        Using shutdown As New NamedPipeServerStream("Shutdown")
+            Assert.True(shutdown.WaitForConnectionAsync().Wait(15000), "the program connects again")
             shutdown.Write({AscW("0"c)}, 0, 1)
             Assert.True(Program.WaitForExit(15000))
         End Using
