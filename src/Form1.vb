@@ -37,8 +37,8 @@ Public Class Form1
         Try
             SendPipe("Fehler!" & Fehler)
             SendPipe(0)
-            Dim path As String = "----------------" & ChrW(10008) + "Fehler beim erstellen der Verbindung!" & ChrW(10008) + "---------------" & vbNewLine & vbNewLine & "Die MyFTPCloud Hintergrundsyncronisierungsdatei konnt aufgrund eines Fehlers die Verbindung zur Cloud nichtmehr herstellen!" & vbNewLine & vbNewLine & "Client Sendet Fehler: " & Fehler & vbNewLine & vbNewLine & "Das kann an folgenden Problemen liegen: " & vbNewLine & vbNewLine & " 1. Der Cloud-Server ist momentan nicht erreichbar!" & vbNewLine & "2. Eine der zu syncronisierenden datein ist ungültig oder fehlerhaft benannt!" & vbNewLine & " 3. Ein Programmfehler ist aufgetreten! " & vbNewLine & vbNewLine & " Willst du nun das Coud Verwaltungssystem öffnen um die Verbindung wieder herzustellen?"
-            If MsgBox(path, vbYesNo + vbCritical + vbQuestion, "Verbindungsfehler MyFTPCloud") = vbYes Then
+            Dim message As String = "----------------" & ChrW(10008) + "Fehler beim erstellen der Verbindung!" & ChrW(10008) + "---------------" & vbNewLine & vbNewLine & "Die MyFTPCloud Hintergrundsyncronisierungsdatei konnt aufgrund eines Fehlers die Verbindung zur Cloud nichtmehr herstellen!" & vbNewLine & vbNewLine & "Client Sendet Fehler: " & Fehler & vbNewLine & vbNewLine & "Das kann an folgenden Problemen liegen: " & vbNewLine & vbNewLine & " 1. Der Cloud-Server ist momentan nicht erreichbar!" & vbNewLine & "2. Eine der zu syncronisierenden datein ist ungültig oder fehlerhaft benannt!" & vbNewLine & " 3. Ein Programmfehler ist aufgetreten! " & vbNewLine & vbNewLine & " Willst du nun das Coud Verwaltungssystem öffnen um die Verbindung wieder herzustellen?"
+            If MsgBox(message, vbYesNo + vbCritical + vbQuestion, "Verbindungsfehler MyFTPCloud") = vbYes Then
                 If My.Computer.FileSystem.FileExists("C:\MyFTP_Cloud\MyFTPCloud.exe") Then
                     Process.Start("C:\MyFTP_Cloud\MyFTPCloud.exe")
                 End If
