@@ -140,11 +140,11 @@ Public Class Form1
         Try
             Dim Pipe = New System.Action(AddressOf Programmpipe)
             Pipe.BeginInvoke(AddressOf Pipe.EndInvoke, Nothing)
-            Dim tmp = System.IO.File.ReadAllLines("C:\MyFTP_Cloud\Data.Connections")
-            My.Settings.Pfad = tmp(0)
-            My.Settings.Benutzer = tmp(1)
-            My.Settings.Passwort = tmp(2)
-            My.Settings.FTPlink = tmp(3)
+            Dim connectionLines = System.IO.File.ReadAllLines("C:\MyFTP_Cloud\Data.Connections")
+            My.Settings.Pfad = connectionLines(0)
+            My.Settings.Benutzer = connectionLines(1)
+            My.Settings.Passwort = connectionLines(2)
+            My.Settings.FTPlink = connectionLines(3)
             Try
                 SendPipe("Probiere zu verbinden")
             Catch ex As Exception
@@ -152,19 +152,16 @@ Public Class Form1
             End Try
             For i = 0 To 100
                 Try
-                    Dim str2 = My.Settings.FTPlink + "Logs.Connection"
-                    Dim findNEWqryWC As New System.Net.WebClient
-                    findNEWqryWC.Credentials = New System.Net.NetworkCredential(My.Settings.Benutzer, My.Settings.Passwort)
-                    Dim str As String = ""
+                    Dim logLink = My.Settings.FTPlink + "Logs.Connection"
+                    Dim logClient As New System.Net.WebClient
+                    logClient.Credentials = New System.Net.NetworkCredential(My.Settings.Benutzer, My.Settings.Passwort)
+                    Dim logText As String = ""
 
-                    If CheckIfFtpFileExists(str2) = True Then
-                        str = findNEWqryWC.DownloadString(str2)
+                    If CheckIfFtpFileExists(logLink) = True Then
+                        logText = logClient.DownloadString(logLink)
                     End If
 
-                    Dim time1 = Now.ToString("yyyy-MM-dd HH:mm:ss.fff")
-
-
-                    findNEWqryWC.UploadString(str2, str + " ###* Connecting " + Now.ToString("yyyy-MM-dd HH:mm:ss.fff") + " Ip " + Ip)
+                    logClient.UploadString(logLink, logText + " ###* Connecting " + Now.ToString("yyyy-MM-dd HH:mm:ss.fff") + " Ip " + Ip)
 
                     Fehlversuche = 0
                     Try
