@@ -248,17 +248,17 @@ Public Class Form1
                     Dim response1 As System.Net.FtpWebResponse = request1.GetResponse()
                     Using ftpStreamReader As System.IO.StreamReader = New System.IO.StreamReader(response1.GetResponseStream())
                         Do While Not ftpStreamReader.EndOfStream
-                            Dim drInfo As String = ftpStreamReader.ReadLine()
-                            If drInfo = "." Or drInfo = ".." Or drInfo = "Logs.Connection" Then
+                            Dim serverFile As String = ftpStreamReader.ReadLine()
+                            If serverFile = "." Or serverFile = ".." Or serverFile = "Logs.Connection" Then
                             Else
-                                Dim Download As String = drInfo.Replace("~", "/")
+                                Dim Download As String = serverFile.Replace("~", "/")
                                 If My.Computer.FileSystem.FileExists(My.Settings.Pfad + "\" + Download) Then
 
 
                                 Else
                                     Try
-                                        My.Computer.Network.DownloadFile(My.Settings.FTPlink + drInfo, My.Settings.Pfad + "/" + Download, My.Settings.Benutzer, My.Settings.Passwort)
-                                        SendPipe("Info: Lade datei " + drInfo)
+                                        My.Computer.Network.DownloadFile(My.Settings.FTPlink + serverFile, My.Settings.Pfad + "/" + Download, My.Settings.Benutzer, My.Settings.Passwort)
+                                        SendPipe("Info: Lade datei " + serverFile)
                                     Catch ex As Exception
                                         Fehler(ex.Message)
                                     End Try
